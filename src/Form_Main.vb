@@ -897,8 +897,8 @@ Public Class Form_Main
                 Flag_downPath = False
                 Flag_NewBranch = True
                 If Flag_InBranch = False Then
-                    WriteFileStream.Write(Overlay.i(OverlayMaxIndex).Content)
-                    ThisHBaum_Struct = Overlay.i(OverlayMaxIndex).HBaum
+                    WriteFileStream.Write(Overlay.i(OverlayCurrIndex).Content)
+                    ThisHBaum_Struct = Overlay.i(OverlayCurrIndex).HBaum
                 End If
                 Flag_InBranch = True
                 If ActualDept = 1 Then OverlayCurrIndex = OverlayCurrIndex + 1
