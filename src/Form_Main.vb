@@ -297,6 +297,7 @@ Public Class Form_Main
 
 
     Private Sub BckGndWk_OverlayStruct_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundWorker_OverlayStruct.RunWorkerCompleted
+        ActionScreen(False)
         If Not e.Error Is Nothing Then
             MessageBox.Show(e.Error.Message)
         ElseIf e.Cancelled Or Flag_Cancel Then
@@ -307,7 +308,6 @@ Public Class Form_Main
             Label_Job.Refresh()
 
         End If
-        ActionScreen(False)
         Flag_processing = False
     End Sub
 
