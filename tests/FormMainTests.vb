@@ -1,5 +1,7 @@
 Imports System.IO
 Imports System.Reflection
+Imports System.Text
+Imports System.Xml.Linq
 Imports Xunit
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -40,6 +42,65 @@ Public Class FormMainTests
         Return GetType(Form_Main).GetProperty(name, Members).GetValue(Form, Nothing)
     End Function
 
+    Private Sub SetMember(name As String, value As Object)
+        GetType(Form_Main).GetField(name, Members).SetValue(Form, value)
+    End Sub
+
+    Private Function Invoke(name As String, ParamArray args As Object()) As Object
+        Try
+            Return GetType(Form_Main).GetMethod(name, Members).Invoke(Form, args)
+        Catch ex As TargetInvocationException
+            Throw ex.InnerException
+        End Try
+    End Function
+
+    ''' <summary>A flat KML: a folder for each "name|placemark|placemark" entry; "placemark#text" gives it a description.</summary>
+    Private Shared Function FlatKml(ParamArray folders As String()) As String
+        Dim kml As New StringBuilder("<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & "<kml xmlns=""http://earth.google.com/kml/2.0""><Document><name>flat</name>")
+        For Each folder In folders
+            Dim parts = folder.Split("|"c)
+            kml.Append(vbCrLf & "<Folder><name>" & parts(0) & "</name>")
+            For Each placemark In parts.Skip(1)
+                Dim nameAndText = placemark.Split("#"c)
+                kml.Append(vbCrLf & "<Placemark><name>" & nameAndText(0) & "</name>")
+                If nameAndText.Length > 1 Then kml.Append("<description>" & nameAndText(1) & "</description>")
+                kml.Append("<Point><coordinates>8.4,49.0,0</coordinates></Point></Placemark>")
+            Next
+            kml.Append("</Folder>")
+        Next
+        Return kml.Append(vbCrLf & "</Document></kml>").ToString()
+    End Function
+
+    ''' <summary>
+    ''' Overlays strukturieren on the given KML, as JustDoIt starts it once the dialog has a file:
+    ''' the options as the boxes stand, then the worker and its completion. Returns the rewritten file.
+    ''' </summary>
+    Private Function Strukturieren(kml As String) As String
+        Dim input = Path.Combine(WorkDir, "overlays.kml")
+        File.WriteAllText(input, kml)
+        Member("OpenFileDialog1").FileName = input
+        Member("CheckBox_ShowTXTfile").Checked = False
+        SetMember("Flag_ExtractPhoneNo", Member("CheckBox_TelNoExtract").Checked)
+        SetMember("Flag_RemovePLZOrt", Member("CheckBox_RemovePLZOrt").Checked)
+        Invoke("BckGndWk_OverlayStruct_DoWork", Nothing, New ComponentModel.DoWorkEventArgs(Nothing))
+        Invoke("BckGndWk_OverlayStruct_RunWorkerCompleted", Nothing, New ComponentModel.RunWorkerCompletedEventArgs(Nothing, Nothing, False))
+        Return File.ReadAllText(input)
+    End Function
+
+    ''' <summary>Each placemark of a KML as "folder/folder:placemark", in file order.</summary>
+    Private Shared Function Placemarks(kml As String) As String()
+        Return XDocument.Parse(kml).Descendants().Where(Function(e) e.Name.LocalName = "Placemark").Select(
+            Function(p) String.Join("/", p.Ancestors().Where(Function(a) a.Name.LocalName = "Folder").Reverse().Select(Function(a) ElementName(a))) & ":" & ElementName(p)).ToArray()
+    End Function
+
+    Private Shared Function ElementName(element As XElement) As String
+        Return element.Elements().First(Function(e) e.Name.LocalName = "name").Value
+    End Function
+
+    Private Function Report() As String()
+        Return File.ReadAllLines(Path.Combine(WorkDir, "overlays.kml.txt")).Select(Function(line) line.TrimEnd()).ToArray()
+    End Function
+
     <Fact>
     Public Sub Start_ReadsRulesAndSettingsBesideTheExecutable()
         Start(ini:="[Navigation]" & vbLf & "RootFolder-Name = Meine POIs" & vbLf)
@@ -49,5 +110,21 @@ Public Class FormMainTests
         Assert.Equal("Meine POIs", Member("POI_RootFolderName"))
         Assert.Equal("\iGO8\CONTENT\USERDATA\POI\", Member("KML_FileFolder"))
         Assert.Equal("nichts zu tun", Member("Label_Job").Text)
+    End Sub
+
+    <Fact>
+    Public Sub OverlaysStrukturieren_RewritesTheFileAsASortedTreeWithReport()
+        Start(ini:="[Navigation]" & vbLf & "RootFolder-Name=Meine POIs" & vbLf)
+        Dim input = FlatKml("Restaurant Pizza|P1", "Hotel Park Inn|H1|H2", "Restaurant Italian Pasta|I1")
+
+        Dim output = Strukturieren(input)
+
+        Assert.Equal({"Hotel/Park/Inn:H1", "Hotel/Park/Inn:H2", "Restaurant/Italian/Pasta:I1", "Restaurant/Pizza:P1"}, Placemarks(output))
+        Assert.Contains("<Document><name>Meine POIs</name>", output)
+        Assert.Equal(input, File.ReadAllText(Path.Combine(WorkDir, "overlays.kml.original")))
+        Assert.Equal({"Hotel", "|  Park", "|  |  Inn" & Space(46) & "Hotel Park Inn   (2 POIs)", "Restaurant", "|  Italian",
+                      "|  |  Pasta" & Space(44) & "Restaurant Italian Pasta   (1 POIs)", "|  Pizza" & Space(47) & "Restaurant Pizza   (1 POIs)"}, Report())
+        Assert.Equal("fertig!", Member("Label_Job").Text)
+        Assert.True(Member("Button_POI_struct").Enabled)
     End Sub
 End Class
