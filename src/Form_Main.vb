@@ -547,10 +547,10 @@ Public Class Form_Main
                                             PhonePos = 0
                                         End If
 
-                                        If PhonePos > 0 Then
-                                            ' Assumes the six window characters are the last six
-                                            ' appended to sb_Name, so the label is cut out of the
-                                            ' kept text.
+                                        If PhonePos > 0 And sb_Desc.Length = 6 Then
+                                            ' Only a full window: its six characters are the last
+                                            ' six appended to sb_Name, so the label is cut out of
+                                            ' the kept text.
                                             sb_Name.Remove(sb_Name.Length - sb_Desc.Length, 6)
                                             Flag_phoneAsNumber = True
                                             sb_PhoneNr.Remove(0, sb_PhoneNr.Length)
