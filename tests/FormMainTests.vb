@@ -127,4 +127,15 @@ Public Class FormMainTests
         Assert.Equal("fertig!", Member("Label_Job").Text)
         Assert.True(Member("Button_POI_struct").Enabled)
     End Sub
+    <Fact>
+    Public Sub TelNrExtrahieren_MovesTheNumberIntoMetadataWhereverTheLabelStands()
+        Start()
+
+        Dim output = Strukturieren(FlatKml("Pizza|A#Pizzeria Tel: 0711 123456|B#Tel. 0711 654321|C#Phone: 089 1 (2) Fax"))
+
+        Assert.Contains("<description>Pizzeria </description><metadata><telephone>0711 123456</telephone></metadata>", output)
+        Assert.Contains("<description></description><metadata><telephone>0711 654321</telephone></metadata>", output)
+        Assert.Contains("<description>Fax</description><metadata><telephone>089 1 (2)</telephone></metadata>", output)
+        Assert.Equal("Pizza" & Space(50) & "Pizza   (3 POIs, 3TelNrn.)", Report().Single())
+    End Sub
 End Class
