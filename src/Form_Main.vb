@@ -655,8 +655,8 @@ Public Class Form_Main
         ReadNameLen = Microsoft.VisualBasic.Len(ReadName)
 
         ' Splits at spaces, one level per word. Example: "Restaurant Italian Pizza" gives Dept 3
-        ' with "Restaurant", "Italian" and "Pizza". A keep-together prefix becomes one level. When
-        ' the name starts with one, level 1 stays empty and the prefix lands on level 2.
+        ' with "Restaurant", "Italian" and "Pizza". A keep-together prefix becomes one level, the
+        ' first one when the name starts with it.
         Do While Microsoft.VisualBasic.Len(ReadName) > 0
 
             ConstChar = Microsoft.VisualBasic.Left(ReadName, 1)
@@ -670,7 +670,7 @@ Public Class Form_Main
                 End If
 
                 If Flag_Found_Keep2Gether Then
-                    Overlay.i(OverlayIndex).HBaum.Dept = Overlay.i(OverlayIndex).HBaum.Dept + 1
+                    If Overlay.i(OverlayIndex).HBaum.LevelName(Overlay.i(OverlayIndex).HBaum.Dept) <> "" Then Overlay.i(OverlayIndex).HBaum.Dept = Overlay.i(OverlayIndex).HBaum.Dept + 1
                     Overlay.i(OverlayIndex).HBaum.LevelName(Overlay.i(OverlayIndex).HBaum.Dept) = Overlay.i(OverlayIndex).HBaum.LevelName(Overlay.i(OverlayIndex).HBaum.Dept) & Microsoft.VisualBasic.Left(ReadName, Microsoft.VisualBasic.Len(H_keep2gether(k2g_no)))
                     ReadName = Microsoft.VisualBasic.Right(ReadName, Microsoft.VisualBasic.Len(ReadName) - Microsoft.VisualBasic.Len(H_keep2gether(k2g_no)))
                 Else
