@@ -138,4 +138,24 @@ Public Class FormMainTests
         Assert.Contains("<description>Fax</description><metadata><telephone>089 1 (2)</telephone></metadata>", output)
         Assert.Equal("Pizza" & Space(50) & "Pizza   (3 POIs, 3TelNrn.)", Report().Single())
     End Sub
+    <Fact>
+    Public Sub Rules_ExchangeRegroupKeepTheRestAndKeepTogether()
+        Start(cfg:=String.Join(vbLf, "; Regeln", "[EXCHANGENAME]", "Pizzeria | Restaurant Pizzeria", "Restaurant Pizzeria | Restaurant Pizza",
+                               "[NEWHIERARCHY]", "Essen", "Imbiss Doener | Imbiss", "[NEWHIERARCHY]", "Snacks", "; erste Gruppe gewinnt",
+                               "Imbiss Doener | Imbiss", "Imbiss Pommes | Imbiss", "[NOSPLITAFTER]", "Camping", "[KEEP2GETHER]", vbTab & "Bed and Breakfast"))
+
+        Dim output = Strukturieren(FlatKml("Pizzeria|P", "Imbiss Doener|D", "Imbiss Pommes|F", "Camping Am See Nord|C",
+                                           "Bed and Breakfast Rose|R", "Hotel Bed and Breakfast Linde|L"))
+
+        Assert.Equal({"Bed and Breakfast/Rose:R", "Camping/Am See Nord:C", "Essen/Doener:D", "Hotel/Bed and Breakfast/Linde:L",
+                      "Restaurant/Pizza:P", "Snacks/Pommes:F"}, Placemarks(output))
+        Assert.Contains("|  Pizza" & Space(47) & "Restaurant Pizza   (1 POIs)", Report())
+    End Sub
+
+    <Fact>
+    Public Sub Rules_ALineBeforeTheFirstSectionEndsTheReading()
+        Start(cfg:=String.Join(vbLf, "Bed and Breakfast", "[KEEP2GETHER]", "Bed and Breakfast"))
+
+        Assert.Equal({"Bed/and/Breakfast/Rose:R"}, Placemarks(Strukturieren(FlatKml("Bed and Breakfast Rose|R"))))
+    End Sub
 End Class
