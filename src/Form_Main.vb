@@ -1002,8 +1002,8 @@ Public Class Form_Main
         Dim Char_in As String
 
         ReadFileStream = My.Computer.FileSystem.OpenTextFileReader(File_Name)
-        ' Opened in append mode, so an existing output file is extended, not replaced.
-        WriteFileStream = My.Computer.FileSystem.OpenTextFileWriter(File_Name & "_structured.kml", True)
+        ' Opened anew, so an existing output file is replaced, not extended.
+        WriteFileStream = My.Computer.FileSystem.OpenTextFileWriter(File_Name & "_structured.kml", False)
 
 
         Flag_in_Brackets = False
