@@ -158,4 +158,16 @@ Public Class FormMainTests
 
         Assert.Equal({"Bed/and/Breakfast/Rose:R"}, Placemarks(Strukturieren(FlatKml("Bed and Breakfast Rose|R"))))
     End Sub
+    <Fact>
+    Public Sub FlacheKmlStrukturieren_IndentsByTheTokenTablesIntoANewFile()
+        Start()
+        Dim input = Path.Combine(WorkDir, "a.kml")
+        File.WriteAllText(input, "<kml><Document><name>D</name><Folder><name>F</name><Placemark><name>P</name><description>T</description><Point><coordinates>1,2,0</coordinates></Point></Placemark></Folder></Document></kml>")
+
+        Invoke("LoadAndComputeFile", input)
+        Invoke("LoadAndComputeFile", input)
+
+        Assert.Equal("<kml>|<Document>|   <name>D</name>|   <Folder>|      <name>F</name>|      <Placemark>|         <name>P</name>|         <description>T</description>|" &
+                     "         <Point><coordinates>1,2,0</coordinates></Point>|      </Placemark>|   </Folder>||</Document>|</kml>", File.ReadAllText(input & "_structured.kml").Replace(vbCr, "|"))
+    End Sub
 End Class
