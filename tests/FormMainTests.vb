@@ -170,4 +170,81 @@ Public Class FormMainTests
         Assert.Equal("<kml>|<Document>|   <name>D</name>|   <Folder>|      <name>F</name>|      <Placemark>|         <name>P</name>|         <description>T</description>|" &
                      "         <Point><coordinates>1,2,0</coordinates></Point>|      </Placemark>|   </Folder>||</Document>|</kml>", File.ReadAllText(input & "_structured.kml").Replace(vbCr, "|"))
     End Sub
+    <Fact>
+    Public Sub Sort_OrdersEachLevelWithinItsParentIgnoringCase()
+        Start()
+
+        Dim output = Strukturieren(FlatKml("Zoo Nord|Z", "Bar Sued Ost|O", "apotheke|A", "Bar Nord|N", "Bar Sued Amt|S", "Bar|B"))
+
+        Assert.Equal({"apotheke:A", "Bar/Nord:N", "Bar/Sued/Amt:S", "Bar/Sued/Ost:O", "Bar:B", "Zoo/Nord:Z"}, Placemarks(output))
+    End Sub
+    <Fact>
+    Public Sub PlzUndOrtEntfernen_DropsBracketedTextOnlyWithTheOptionOn()
+        Start()
+        Dim input = FlatKml("Pizza|A#Pizzeria [70173 Stuttgart] Mitte")
+
+        Assert.Contains("<description>Pizzeria  Mitte</description>", Strukturieren(input))
+        Member("CheckBox_RemovePLZOrt").Checked = False
+        Assert.Contains("<description>Pizzeria [70173 Stuttgart] Mitte</description>", Strukturieren(input))
+    End Sub
+
+    <Fact>
+    Public Sub Abbruch_DuringTheWriteRestoresTheInputAndLeavesNoReport()
+        Start()
+        Dim input = Path.Combine(WorkDir, "overlays.kml")
+        Dim kml = FlatKml("Hotel Park|H", "Bar|B")
+        File.WriteAllText(input, kml)
+
+        Invoke("ReadFile", input)
+        Invoke("SortPOIs")
+        SetMember("Flag_Cancel", True)
+        Try
+            Invoke("WriteFile", input)
+            Invoke("BckGndWk_OverlayStruct_RunWorkerCompleted", Nothing, New ComponentModel.RunWorkerCompletedEventArgs(Nothing, Nothing, False))
+        Finally
+            SetMember("Flag_Cancel", False)
+        End Try
+
+        Assert.Equal(kml, File.ReadAllText(input))
+        Assert.Equal({input}, Directory.GetFiles(WorkDir))
+        Assert.Equal("Abbruch!", Member("Label_Job").Text)
+    End Sub
+
+    ''' <summary>Under Mono a drive is a folder such as "G:" in the current directory.</summary>
+    <Fact>
+    Public Sub SeekNavi_ReturnsTheFirstDriveHoldingThePoiFolder()
+        Start(ini:="[Navigation]" & vbLf & "KML-File-Folder=/Navi/POI/" & vbLf)
+        Dim current = Environment.CurrentDirectory
+        Environment.CurrentDirectory = WorkDir
+        Try
+            Assert.Equal("", Invoke("SeekNavi"))
+            Directory.CreateDirectory("K:/Navi/POI")
+            Directory.CreateDirectory("G:/Navi/POI")
+            Assert.Equal("G:/Navi/POI/", Invoke("SeekNavi"))
+        Finally
+            Environment.CurrentDirectory = current
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub KmlAusPoiListe_GivesAFolderWithIconForEachRunOfPointsWithTheSameIcon()
+        Start()
+        Dim input = Path.Combine(WorkDir, "list.txt")
+        File.WriteAllLines(input, {"; eigene POIs", "ICON: Cafe | cafe.bmp", "icon: Bar|bar.bmp", "8.40,49.00,x [Mo-Fr] (Cafe) Cafe Mitte [www.cafe.de]",
+                                   "8.41,49.01,0 [Sa] (Cafe) Cafe Ost [l2]", "", "8.42,49.02,0 [So] (Bar) Bar Nord [l3]"})
+
+        Invoke("KMLfile_from_POItxt", input)
+
+        Dim point = "<Placemark><name>{0}</name><description>[{1}] {2} [{3}]</description><Point><coordinates>{4},0</coordinates></Point></Placemark>"
+        Assert.EndsWith("</name><Folder><name>Cafe</name><metadata><igoicon><filename>cafe.bmp</filename></igoicon></metadata>" &
+                        String.Format(point, "Cafe", "www.cafe.de", "Cafe Mitte", "Mo-Fr", "8.40,49.00") & String.Format(point, "Cafe", "l2", "Cafe Ost", "Sa", "8.41,49.01") &
+                        "</Folder><Folder><name>Bar</name><metadata><igoicon><filename>bar.bmp</filename></igoicon></metadata>" &
+                        String.Format(point, "Bar", "l3", "Bar Nord", "So", "8.42,49.02") & "</Folder></Document></kml>", File.ReadAllText(Path.Combine(WorkDir, "list.kml")))
+    End Sub
+
+    <Fact>
+    Public Sub ExecCommand_HiddenIsTrueForACommandThatEndsCleanly()
+        Assert.True(Form_Main.ExecCommand("sh", "-c ""exit 0""", True))
+    End Sub
 End Class
+
