@@ -177,6 +177,7 @@ Public Class FormMainTests
         Dim output = Strukturieren(FlatKml("Zoo Nord|Z", "Bar Sued Ost|O", "apotheke|A", "Bar Nord|N", "Bar Sued Amt|S", "Bar|B"))
 
         Assert.Equal({"apotheke:A", "Bar/Nord:N", "Bar/Sued/Amt:S", "Bar/Sued/Ost:O", "Bar:B", "Zoo/Nord:Z"}, Placemarks(output))
+        Assert.Contains("<Document><name>POI FINDER</name>", output)
     End Sub
     <Fact>
     Public Sub PlzUndOrtEntfernen_DropsBracketedTextOnlyWithTheOptionOn()
