@@ -19,6 +19,7 @@ Public Class FormMainTests
     Private ReadOnly IniFile As String = Path.Combine(ExeDir, "KML-Strukturierer.ini")
     Private ReadOnly ShippedCfg As String = File.ReadAllText(CfgFile)
     Private ReadOnly WorkDir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
+    Private ReadOnly KmlFile As String = Path.Combine(WorkDir, "overlays.kml")
     Private Form As Form_Main
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -76,15 +77,14 @@ Public Class FormMainTests
     ''' the options as the boxes stand, then the worker and its completion. Returns the rewritten file.
     ''' </summary>
     Private Function Strukturieren(kml As String) As String
-        Dim input = Path.Combine(WorkDir, "overlays.kml")
-        File.WriteAllText(input, kml)
-        Member("OpenFileDialog1").FileName = input
+        File.WriteAllText(KmlFile, kml)
+        Member("OpenFileDialog1").FileName = KmlFile
         Member("CheckBox_ShowTXTfile").Checked = False
         SetMember("Flag_ExtractPhoneNo", Member("CheckBox_TelNoExtract").Checked)
         SetMember("Flag_RemovePLZOrt", Member("CheckBox_RemovePLZOrt").Checked)
         Invoke("BckGndWk_OverlayStruct_DoWork", Nothing, New ComponentModel.DoWorkEventArgs(Nothing))
         Invoke("BckGndWk_OverlayStruct_RunWorkerCompleted", Nothing, New ComponentModel.RunWorkerCompletedEventArgs(Nothing, Nothing, False))
-        Return File.ReadAllText(input)
+        Return File.ReadAllText(KmlFile)
     End Function
 
     ''' <summary>Each placemark of a KML as "folder/folder:placemark", in file order.</summary>
@@ -98,7 +98,7 @@ Public Class FormMainTests
     End Function
 
     Private Function Report() As String()
-        Return File.ReadAllLines(Path.Combine(WorkDir, "overlays.kml.txt")).Select(Function(line) line.TrimEnd()).ToArray()
+        Return File.ReadAllLines(KmlFile & ".txt").Select(Function(line) line.TrimEnd()).ToArray()
     End Function
 
     <Fact>
@@ -121,12 +121,13 @@ Public Class FormMainTests
 
         Assert.Equal({"Hotel/Park/Inn:H1", "Hotel/Park/Inn:H2", "Restaurant/Italian/Pasta:I1", "Restaurant/Pizza:P1"}, Placemarks(output))
         Assert.Contains("<Document><name>Meine POIs</name>", output)
-        Assert.Equal(input, File.ReadAllText(Path.Combine(WorkDir, "overlays.kml.original")))
+        Assert.Equal(input, File.ReadAllText(KmlFile & ".original"))
         Assert.Equal({"Hotel", "|  Park", "|  |  Inn" & Space(46) & "Hotel Park Inn   (2 POIs)", "Restaurant", "|  Italian",
                       "|  |  Pasta" & Space(44) & "Restaurant Italian Pasta   (1 POIs)", "|  Pizza" & Space(47) & "Restaurant Pizza   (1 POIs)"}, Report())
         Assert.Equal("fertig!", Member("Label_Job").Text)
         Assert.True(Member("Button_POI_struct").Enabled)
     End Sub
+
     <Fact>
     Public Sub TelNrExtrahieren_MovesTheNumberIntoMetadataWhereverTheLabelStands()
         Start()
@@ -138,6 +139,7 @@ Public Class FormMainTests
         Assert.Contains("<description>Fax</description><metadata><telephone>089 1 (2)</telephone></metadata>", output)
         Assert.Equal("Pizza" & Space(50) & "Pizza   (3 POIs, 3TelNrn.)", Report().Single())
     End Sub
+
     <Fact>
     Public Sub Rules_ExchangeRegroupKeepTheRestAndKeepTogether()
         Start(cfg:=String.Join(vbLf, "; Regeln", "[EXCHANGENAME]", "Pizzeria | Restaurant Pizzeria", "Restaurant Pizzeria | Restaurant Pizza",
@@ -158,6 +160,7 @@ Public Class FormMainTests
 
         Assert.Equal({"Bed/and/Breakfast/Rose:R"}, Placemarks(Strukturieren(FlatKml("Bed and Breakfast Rose|R"))))
     End Sub
+
     <Fact>
     Public Sub FlacheKmlStrukturieren_IndentsByTheTokenTablesIntoANewFile()
         Start()
@@ -170,6 +173,7 @@ Public Class FormMainTests
         Assert.Equal("<kml>|<Document>|   <name>D</name>|   <Folder>|      <name>F</name>|      <Placemark>|         <name>P</name>|         <description>T</description>|" &
                      "         <Point><coordinates>1,2,0</coordinates></Point>|      </Placemark>|   </Folder>||</Document>|</kml>", File.ReadAllText(input & "_structured.kml").Replace(vbCr, "|"))
     End Sub
+
     <Fact>
     Public Sub Sort_OrdersEachLevelWithinItsParentIgnoringCase()
         Start()
@@ -179,6 +183,7 @@ Public Class FormMainTests
         Assert.Equal({"apotheke:A", "Bar/Nord:N", "Bar/Sued/Amt:S", "Bar/Sued/Ost:O", "Bar:B", "Zoo/Nord:Z"}, Placemarks(output))
         Assert.Contains("<Document><name>POI FINDER</name>", output)
     End Sub
+
     <Fact>
     Public Sub PlzUndOrtEntfernen_DropsBracketedTextOnlyWithTheOptionOn()
         Start()
@@ -192,22 +197,21 @@ Public Class FormMainTests
     <Fact>
     Public Sub Abbruch_DuringTheWriteRestoresTheInputAndLeavesNoReport()
         Start()
-        Dim input = Path.Combine(WorkDir, "overlays.kml")
         Dim kml = FlatKml("Hotel Park|H", "Bar|B")
-        File.WriteAllText(input, kml)
+        File.WriteAllText(KmlFile, kml)
 
-        Invoke("ReadFile", input)
+        Invoke("ReadFile", KmlFile)
         Invoke("SortPOIs")
         SetMember("Flag_Cancel", True)
         Try
-            Invoke("WriteFile", input)
+            Invoke("WriteFile", KmlFile)
             Invoke("BckGndWk_OverlayStruct_RunWorkerCompleted", Nothing, New ComponentModel.RunWorkerCompletedEventArgs(Nothing, Nothing, False))
         Finally
             SetMember("Flag_Cancel", False)
         End Try
 
-        Assert.Equal(kml, File.ReadAllText(input))
-        Assert.Equal({input}, Directory.GetFiles(WorkDir))
+        Assert.Equal(kml, File.ReadAllText(KmlFile))
+        Assert.Equal({KmlFile}, Directory.GetFiles(WorkDir))
         Assert.Equal("Abbruch!", Member("Label_Job").Text)
     End Sub
 
