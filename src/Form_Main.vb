@@ -408,6 +408,7 @@ Public Class Form_Main
                             Answer = MsgBox("KML Datei scheint verschachtelt strukturiert zu sein!" & vbCr & "Nur flache KML Dateien (d.h. ohne Hierarchie) können strukturiert werden!", MsgBoxStyle.Exclamation + MsgBoxStyle.OkCancel + MsgBoxStyle.DefaultButton2)
                             If Answer = MsgBoxResult.Cancel Then
                                 Flag_Cancel = True
+                                ReadStream.Close()
                                 Exit Sub
                             End If
                         End If
