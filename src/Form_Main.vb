@@ -1266,9 +1266,9 @@ Public Class Form_Main
         Token_CR_IncIntent_after(7) = "<>"
 
         Token_CR_after_count = 3
-        Token_CR_after(2) = "</name>"
-        Token_CR_after(3) = "</description>"
-        Token_CR_after(4) = "</Point>"
+        Token_CR_after(1) = "</name>"
+        Token_CR_after(2) = "</description>"
+        Token_CR_after(3) = "</Point>"
         Token_CR_after(5) = "</>"
         Token_CR_after(6) = "</>"
         Token_CR_after(7) = "</>"
