@@ -922,10 +922,10 @@ Public Class Form_Main
                 TxtLine = StringDup(ActualDept - 1, "|  ")
                 TxtLine = TxtLine & Microsoft.VisualBasic.Strings.StrDup(55 - Microsoft.VisualBasic.Len(TxtLine) - 2, " ")
                 If ActualDept = Overlay.i(OverlayCurrIndex).HBaum.Dept Then
-                    ' The report pads names to column 55. The indentation plus the level name must
-                    ' stay within 55 characters, since StrDup rejects a negative count. Example at
-                    ' depth 3: "|  |  Pizza", padded, then "   (12 POIs, 3TelNrn.)".
-                    Zweig = Zweig & Microsoft.VisualBasic.Strings.StrDup(55 - Microsoft.VisualBasic.Len(Zweig), " ")
+                    ' The report pads names to column 55. Indentation plus level name longer than
+                    ' that get no padding. Example at depth 3: "|  |  Pizza", padded, then
+                    ' "   (12 POIs, 3TelNrn.)".
+                    Zweig = Zweig & Microsoft.VisualBasic.Strings.StrDup(Math.Max(0, 55 - Microsoft.VisualBasic.Len(Zweig)), " ")
                     Zweig = Zweig & Overlay.i(OverlayCurrIndex).HBaum.FullName
                     Zweig = Zweig & "   (" & Overlay.i(OverlayCurrIndex).POI_count & " POIs"
                     If Overlay.i(OverlayCurrIndex).TelNo_count > 0 Then

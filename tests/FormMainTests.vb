@@ -115,14 +115,15 @@ Public Class FormMainTests
     <Fact>
     Public Sub OverlaysStrukturieren_RewritesTheFileAsASortedTreeWithReport()
         Start(ini:="[Navigation]" & vbLf & "RootFolder-Name=Meine POIs" & vbLf)
-        Dim input = FlatKml("Restaurant Pizza|P1", "Hotel Park Inn|H1|H2", "Restaurant Italian Pasta|I1")
+        Dim longName = "Tagungs-und-Wellnesshotel-Schloss-Hohenlohe-am-Bodenseeufer"
+        Dim input = FlatKml("Restaurant Pizza|P1", "Hotel Park Inn|H1|H2", "Restaurant Italian Pasta|I1", "Hotel " & longName & "|W1")
 
         Dim output = Strukturieren(input)
 
-        Assert.Equal({"Hotel/Park/Inn:H1", "Hotel/Park/Inn:H2", "Restaurant/Italian/Pasta:I1", "Restaurant/Pizza:P1"}, Placemarks(output))
+        Assert.Equal({"Hotel/Park/Inn:H1", "Hotel/Park/Inn:H2", "Hotel/" & longName & ":W1", "Restaurant/Italian/Pasta:I1", "Restaurant/Pizza:P1"}, Placemarks(output))
         Assert.Contains("<Document><name>Meine POIs</name>", output)
         Assert.Equal(input, File.ReadAllText(KmlFile & ".original"))
-        Assert.Equal({"Hotel", "|  Park", "|  |  Inn" & Space(46) & "Hotel Park Inn   (2 POIs)", "Restaurant", "|  Italian",
+        Assert.Equal({"Hotel", "|  Park", "|  |  Inn" & Space(46) & "Hotel Park Inn   (2 POIs)", "|  " & longName & "Hotel " & longName & "   (1 POIs)", "Restaurant", "|  Italian",
                       "|  |  Pasta" & Space(44) & "Restaurant Italian Pasta   (1 POIs)", "|  Pizza" & Space(47) & "Restaurant Pizza   (1 POIs)"}, Report())
         Assert.Equal("fertig!", Member("Label_Job").Text)
         Assert.True(Member("Button_POI_struct").Enabled)
