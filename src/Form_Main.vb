@@ -1141,93 +1141,98 @@ Public Class Form_Main
 
         LastFolderName = "|||***"
         OverlayIndex = 0
-        Do While ReadTxtStream.EndOfStream = False
-            WriteLine = ReadTxtStream.ReadLine
-            WriteLine = Trim(WriteLine)
+        Try
+            Do While ReadTxtStream.EndOfStream = False
+                WriteLine = ReadTxtStream.ReadLine
+                WriteLine = Trim(WriteLine)
 
-            If Len(WriteLine) > 0 Then
-                If Microsoft.VisualBasic.Left(WriteLine, 1) <> ";" Then
+                If Len(WriteLine) > 0 Then
+                    If Microsoft.VisualBasic.Left(WriteLine, 1) <> ";" Then
 
-                    If UCase(Microsoft.VisualBasic.Left(WriteLine, 5)) = "ICON:" Then
-                        OverlayIndex += 1
-                        WriteLine = Microsoft.VisualBasic.Right(WriteLine, Microsoft.VisualBasic.Len(WriteLine) - 5)
-                        WriteLine = LTrim(WriteLine)
-                        Pos = InStr(1, WriteLine, "|")
-                        ' An ICON line must contain "|". The name is left of it, the file name
-                        ' right of it. At most 500 ICON lines fit.
-                        OverlayFileName_o(OverlayIndex) = Microsoft.VisualBasic.Left(WriteLine, Pos - 1)
-                        OverlayFileName_o(OverlayIndex) = RTrim(OverlayFileName_o(OverlayIndex))
-                        WriteLine = Microsoft.VisualBasic.Right(WriteLine, Microsoft.VisualBasic.Len(WriteLine) - Pos)
-                        WriteLine = Trim(WriteLine)
-                        OverlayFileName_f(OverlayIndex) = WriteLine
-
-
-                    Else
-                        ' Expected form: "8.40,49.00,x [extra] (Cafe) Cafe Mitte [link]". This
-                        ' gives coordinates "8.40,49.00,0", icon/folder "Cafe", name "Cafe Mitte",
-                        ' and description "[link] Cafe Mitte [extra]". Text between the second
-                        ' comma and "[" is dropped. Every delimiter must be present, or Left gets
-                        ' a negative length.
-                        Pos = InStr(1, WriteLine, ",")
-                        Pos = InStr(Pos + 1, WriteLine, ",")
-                        P_Lon = Microsoft.VisualBasic.Left(WriteLine, Pos - 1) & ",0"
-                        WriteLine = Microsoft.VisualBasic.Right(WriteLine, Len(WriteLine) - Pos)
-                        Pos = InStr(1, WriteLine, "[") 'Klammerauf pos
-                        WriteLine = Microsoft.VisualBasic.Right(WriteLine, Len(WriteLine) - Pos)
-
-                        Pos = InStr(1, WriteLine, "]")
-                        P_Lat = Microsoft.VisualBasic.Left(WriteLine, Pos - 1)
-                        WriteLine = Microsoft.VisualBasic.Right(WriteLine, Len(WriteLine) - Pos)
-
-                        Pos = InStr(1, WriteLine, "(") 'Klammerauf pos
-                        WriteLine = Microsoft.VisualBasic.Right(WriteLine, Len(WriteLine) - Pos)
-                        Pos = InStr(1, WriteLine, ")")
-                        P_KMLIcon = Microsoft.VisualBasic.Left(WriteLine, Pos - 1)
-
-                        WriteLine = Microsoft.VisualBasic.Right(WriteLine, Len(WriteLine) - Pos)
-
-                        Pos = InStr(1, WriteLine, "[") 'Klammerauf pos
-                        P_Name = Microsoft.VisualBasic.Left(WriteLine, Pos - 1)
-                        P_Name = Trim(P_Name)
-                        WriteLine = Microsoft.VisualBasic.Right(WriteLine, Len(WriteLine) - Pos)
-                        Pos = InStr(1, WriteLine, "]")
-                        P_Link = Microsoft.VisualBasic.Left(WriteLine, Pos - 1)
-                        WriteLine = Microsoft.VisualBasic.Right(WriteLine, Len(WriteLine) - Pos)
+                        If UCase(Microsoft.VisualBasic.Left(WriteLine, 5)) = "ICON:" Then
+                            OverlayIndex += 1
+                            WriteLine = Microsoft.VisualBasic.Right(WriteLine, Microsoft.VisualBasic.Len(WriteLine) - 5)
+                            WriteLine = LTrim(WriteLine)
+                            Pos = InStr(1, WriteLine, "|")
+                            ' An ICON line must contain "|". The name is left of it, the file name
+                            ' right of it. At most 500 ICON lines fit.
+                            OverlayFileName_o(OverlayIndex) = Microsoft.VisualBasic.Left(WriteLine, Pos - 1)
+                            OverlayFileName_o(OverlayIndex) = RTrim(OverlayFileName_o(OverlayIndex))
+                            WriteLine = Microsoft.VisualBasic.Right(WriteLine, Microsoft.VisualBasic.Len(WriteLine) - Pos)
+                            WriteLine = Trim(WriteLine)
+                            OverlayFileName_f(OverlayIndex) = WriteLine
 
 
-                        ' Consecutive points with the same icon share one folder. A change closes
-                        ' the previous folder unless none is open yet.
-                        If P_KMLIcon = LastFolderName Then
                         Else
-                            If LastFolderName = "|||***" Then
+                            ' Expected form: "8.40,49.00,x [extra] (Cafe) Cafe Mitte [link]". This
+                            ' gives coordinates "8.40,49.00,0", icon/folder "Cafe", name "Cafe Mitte",
+                            ' and description "[link] Cafe Mitte [extra]". Text between the second
+                            ' comma and "[" is dropped. Every delimiter must be present, or Left gets
+                            ' a negative length.
+                            Pos = InStr(1, WriteLine, ",")
+                            Pos = InStr(Pos + 1, WriteLine, ",")
+                            P_Lon = Microsoft.VisualBasic.Left(WriteLine, Pos - 1) & ",0"
+                            WriteLine = Microsoft.VisualBasic.Right(WriteLine, Len(WriteLine) - Pos)
+                            Pos = InStr(1, WriteLine, "[") 'Klammerauf pos
+                            WriteLine = Microsoft.VisualBasic.Right(WriteLine, Len(WriteLine) - Pos)
+
+                            Pos = InStr(1, WriteLine, "]")
+                            P_Lat = Microsoft.VisualBasic.Left(WriteLine, Pos - 1)
+                            WriteLine = Microsoft.VisualBasic.Right(WriteLine, Len(WriteLine) - Pos)
+
+                            Pos = InStr(1, WriteLine, "(") 'Klammerauf pos
+                            WriteLine = Microsoft.VisualBasic.Right(WriteLine, Len(WriteLine) - Pos)
+                            Pos = InStr(1, WriteLine, ")")
+                            P_KMLIcon = Microsoft.VisualBasic.Left(WriteLine, Pos - 1)
+
+                            WriteLine = Microsoft.VisualBasic.Right(WriteLine, Len(WriteLine) - Pos)
+
+                            Pos = InStr(1, WriteLine, "[") 'Klammerauf pos
+                            P_Name = Microsoft.VisualBasic.Left(WriteLine, Pos - 1)
+                            P_Name = Trim(P_Name)
+                            WriteLine = Microsoft.VisualBasic.Right(WriteLine, Len(WriteLine) - Pos)
+                            Pos = InStr(1, WriteLine, "]")
+                            P_Link = Microsoft.VisualBasic.Left(WriteLine, Pos - 1)
+                            WriteLine = Microsoft.VisualBasic.Right(WriteLine, Len(WriteLine) - Pos)
+
+
+                            ' Consecutive points with the same icon share one folder. A change closes
+                            ' the previous folder unless none is open yet.
+                            If P_KMLIcon = LastFolderName Then
                             Else
-                                WriteKMLStream.Write("</Folder>")
+                                If LastFolderName = "|||***" Then
+                                Else
+                                    WriteKMLStream.Write("</Folder>")
+                                End If
+                                WriteKMLStream.Write("<Folder><name>")
+                                WriteKMLStream.Write(P_KMLIcon)
+                                WriteKMLStream.Write("</name><metadata><igoicon><filename>")
+                                KML_OverlayIcon_Name = KML_Overlay_filename_search(P_KMLIcon, OverlayIndex)
+                                WriteKMLStream.Write(KML_OverlayIcon_Name)
+                                WriteKMLStream.Write("</filename></igoicon></metadata>")
+
                             End If
-                            WriteKMLStream.Write("<Folder><name>")
+                            WriteKMLStream.Write("<Placemark><name>")
                             WriteKMLStream.Write(P_KMLIcon)
-                            WriteKMLStream.Write("</name><metadata><igoicon><filename>")
-                            KML_OverlayIcon_Name = KML_Overlay_filename_search(P_KMLIcon, OverlayIndex)
-                            WriteKMLStream.Write(KML_OverlayIcon_Name)
-                            WriteKMLStream.Write("</filename></igoicon></metadata>")
+                            WriteKMLStream.Write("</name><description>")
+                            WriteKMLStream.Write("[" & P_Link & "] " & P_Name & " [" & P_Lat & "]")
+                            WriteKMLStream.Write("</description><Point><coordinates>")
+                            WriteKMLStream.Write(P_Lon)
+                            WriteKMLStream.Write("</coordinates></Point></Placemark>")
+
+                            LastFolderName = P_KMLIcon
 
                         End If
-                        WriteKMLStream.Write("<Placemark><name>")
-                        WriteKMLStream.Write(P_KMLIcon)
-                        WriteKMLStream.Write("</name><description>")
-                        WriteKMLStream.Write("[" & P_Link & "] " & P_Name & " [" & P_Lat & "]")
-                        WriteKMLStream.Write("</description><Point><coordinates>")
-                        WriteKMLStream.Write(P_Lon)
-                        WriteKMLStream.Write("</coordinates></Point></Placemark>")
-
-                        LastFolderName = P_KMLIcon
 
                     End If
-
                 End If
-            End If
-        Loop
+            Loop
 
-        WriteKMLStream.Write("</Folder></Document></kml>")
+            WriteKMLStream.Write("</Folder></Document></kml>")
+        Catch ex As Exception
+            ' A line without one of the expected delimiters ends the run here.
+            Call MsgBox("Fehler: " & ex.Message, MsgBoxStyle.Critical)
+        End Try
 
         ReadTxtStream.Close()
         WriteKMLStream.Close()
