@@ -1213,7 +1213,7 @@ Public Class Form_Main
 
                             End If
                             WriteKMLStream.Write("<Placemark><name>")
-                            WriteKMLStream.Write(P_KMLIcon)
+                            WriteKMLStream.Write(P_Name)
                             WriteKMLStream.Write("</name><description>")
                             WriteKMLStream.Write("[" & P_Link & "] " & P_Name & " [" & P_Lat & "]")
                             WriteKMLStream.Write("</description><Point><coordinates>")

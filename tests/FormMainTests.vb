@@ -243,9 +243,9 @@ Public Class FormMainTests
 
         Dim point = "<Placemark><name>{0}</name><description>[{1}] {2} [{3}]</description><Point><coordinates>{4},0</coordinates></Point></Placemark>"
         Assert.EndsWith("</name><Folder><name>Cafe</name><metadata><igoicon><filename>cafe.bmp</filename></igoicon></metadata>" &
-                        String.Format(point, "Cafe", "www.cafe.de", "Cafe Mitte", "Mo-Fr", "8.40,49.00") & String.Format(point, "Cafe", "l2", "Cafe Ost", "Sa", "8.41,49.01") &
+                        String.Format(point, "Cafe Mitte", "www.cafe.de", "Cafe Mitte", "Mo-Fr", "8.40,49.00") & String.Format(point, "Cafe Ost", "l2", "Cafe Ost", "Sa", "8.41,49.01") &
                         "</Folder><Folder><name>Bar</name><metadata><igoicon><filename>bar.bmp</filename></igoicon></metadata>" &
-                        String.Format(point, "Bar", "l3", "Bar Nord", "So", "8.42,49.02") & "</Folder></Document></kml>", File.ReadAllText(Path.Combine(WorkDir, "list.kml")))
+                        String.Format(point, "Bar Nord", "l3", "Bar Nord", "So", "8.42,49.02") & "</Folder></Document></kml>", File.ReadAllText(Path.Combine(WorkDir, "list.kml")))
     End Sub
 
     <Fact>
