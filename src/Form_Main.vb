@@ -414,11 +414,10 @@ Public Class Form_Main
                         End If
 
                         Flag_InTheFolder = True
-                        ' Each folder starts at depth 1 with up to 10 levels, matching
-                        ' MaxSubIndex.
+                        ' Each folder starts at depth 1 with up to MaxSubIndex levels.
                         OverlayCurrIndex = OverlayCurrIndex + 1
                         Overlay.i(OverlayCurrIndex).HBaum.Dept = 1
-                        ReDim Overlay.i(OverlayCurrIndex).HBaum.LevelName(10)
+                        ReDim Overlay.i(OverlayCurrIndex).HBaum.LevelName(MaxSubIndex)
                         Overlay.i(OverlayCurrIndex).HBaum.LevelName(Overlay.i(OverlayCurrIndex).HBaum.Dept) = ""
                         Overlay.i(OverlayCurrIndex).Content = ""
                         Overlay.i(OverlayCurrIndex).POI_count = 0
@@ -745,10 +744,10 @@ Public Class Form_Main
                 YLoopIndex = YLoopIndex + 1
                 ' Progress covers 10 passes over all overlays. Example: 200 overlays give 2,000
                 ' steps, so step 500 shows 25 and "25.0".
-                PercentPrint = Int(YLoopIndex / (OverlayMaxIndex * 10) * 100)
+                PercentPrint = Int(YLoopIndex / (OverlayMaxIndex * MaxSubIndex) * 100)
                 If PercentPrint > Pos_Prev And (PercentPrint Mod 5) = 0 Then
                     Progress_value = Int(PercentPrint / 1)
-                    Progress_Text = "Hierarchietiefe: " & ZLoopIndex & " / " & Format(Int(YLoopIndex / (OverlayMaxIndex * 10) * 1000) / 10, "00.0") & " %"
+                    Progress_Text = "Hierarchietiefe: " & ZLoopIndex & " / " & Format(Int(YLoopIndex / (OverlayMaxIndex * MaxSubIndex) * 1000) / 10, "00.0") & " %"
                     Call SetProgress()
                     Pos_Prev = PercentPrint
                 End If
