@@ -150,9 +150,6 @@ Public Class Form_Main
     ''' they finish. The option flags are read here, on the UI thread, before any work starts.
     ''' </summary>
     Sub JustDoIt(ByVal WhatToDo As Integer)
-        Const DoIt_DateiStruct = 1
-        Const DoIt_POIsStruct = 2
-        Const DoIt_eigenePOIs = 3
         Dim CurrDir As String
         ReDim Overlay.i(50000)
         Flag_ExtractPhoneNo = CheckBox_TelNoExtract.Checked
@@ -367,8 +364,8 @@ Public Class Form_Main
             ' Only rising multiples of 5 are shown.
             PercentPrint = Int(Pos / FileSize * 100)
             If PercentPrint > Pos_Prev And (PercentPrint Mod 5) = 0 Then
-                Progress_value = Int(PercentPrint / 1)
-                Progress_Text = "Overlay: " & OverlayCurrIndex & " / POI: " & POI_LoopIndex & " / " & Format(PercentPrint / 1, "00") & " %"
+                Progress_value = PercentPrint
+                Progress_Text = "Overlay: " & OverlayCurrIndex & " / POI: " & POI_LoopIndex & " / " & Format(PercentPrint, "00") & " %"
                 Call SetProgress()
 
                 Pos_Prev = PercentPrint
@@ -746,7 +743,7 @@ Public Class Form_Main
                 ' steps, so step 500 shows 25 and "25.0".
                 PercentPrint = Int(YLoopIndex / (OverlayMaxIndex * MaxSubIndex) * 100)
                 If PercentPrint > Pos_Prev And (PercentPrint Mod 5) = 0 Then
-                    Progress_value = Int(PercentPrint / 1)
+                    Progress_value = PercentPrint
                     Progress_Text = "Hierarchietiefe: " & ZLoopIndex & " / " & Format(Int(YLoopIndex / (OverlayMaxIndex * MaxSubIndex) * 1000) / 10, "00.0") & " %"
                     Call SetProgress()
                     Pos_Prev = PercentPrint
@@ -853,8 +850,8 @@ Public Class Form_Main
         Do While OverlayCurrIndex <= OverlayMaxIndex + 1
             PercentPrint = Int(OverlayCurrIndex / (OverlayMaxIndex + 1) * 100)
             If PercentPrint > Pos_Prev And (PercentPrint Mod 5) = 0 Then
-                Progress_value = Int(PercentPrint / 1)
-                Progress_Text = "Overlay: " & OverlayCurrIndex & " / " & Format(PercentPrint / 1, "00") & " %"
+                Progress_value = PercentPrint
+                Progress_Text = "Overlay: " & OverlayCurrIndex & " / " & Format(PercentPrint, "00") & " %"
                 Call SetProgress()
                 Pos_Prev = PercentPrint
             End If
@@ -1009,13 +1006,11 @@ Public Class Form_Main
         Flag_in_Brackets = False
         insert_counter = 0
         last_insert_counter = 0
-        Dim SingleStr As Integer
         Dim ReadString As String = ""
         TokenNo = 0
 
         Do While ReadFileStream.EndOfStream = False
-            SingleStr = ReadFileStream.Read
-            Char_in = ChrW(SingleStr)
+            Char_in = ChrW(ReadFileStream.Read)
             If Char_in = "<" Then
                 Flag_in_Brackets = True
                 ReadString = ""
