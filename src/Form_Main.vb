@@ -330,10 +330,10 @@ Public Class Form_Main
         Dim Pos As Long
         Dim PhonePos As Integer
         Dim ReadString_Einzel As String
-        Dim ReadString_Tag As String
         Dim ReadString_Name As String
+        Dim ReadString_Tag As String
         Dim Desc_Upper As String
-        Dim sb_Name As New StringBuilder
+        Dim sb_Content As New StringBuilder
         Dim sb_Tag As New StringBuilder
         Dim sb_PhoneNr As StringBuilder
         Dim sb_Desc As New StringBuilder
@@ -351,8 +351,8 @@ Public Class Form_Main
         FileSize = GetFileSize(File_Name)
         ReadStream = My.Computer.FileSystem.OpenTextFileReader(File_Name)
         sb_PhoneNr.Remove(0, sb_PhoneNr.Length)
-        ReadString_Name = ""
         ReadString_Tag = ""
+        ReadString_Name = ""
         OverlayCurrIndex = 0
         POI_LoopIndex = 1
 
@@ -377,7 +377,7 @@ Public Class Form_Main
             Pos = Pos + 1
             If ReadString_Einzel = "<" Then
                 Flag_InBracket = True
-                ReadString_Name = ""
+                ReadString_Tag = ""
             End If
 
             If Flag_InBracket Then
@@ -397,9 +397,9 @@ Public Class Form_Main
             ' compared. A tag with attributes, such as <Folder id="x">, is not recognised.
             If ReadString_Einzel = ">" Then
                 Flag_InBracket = False
-                ReadString_Name = sb_Tag.ToString
+                ReadString_Tag = sb_Tag.ToString
                 sb_Tag.Remove(0, sb_Tag.Length)
-                Select Case UCase(ReadString_Name)
+                Select Case UCase(ReadString_Tag)
                     Case "<FOLDER>"
                         If Flag_InTheFolder Then
                             Answer = MsgBox("KML Datei scheint verschachtelt strukturiert zu sein!" & vbCr & "Nur flache KML Dateien (d.h. ohne Hierarchie) können strukturiert werden!", MsgBoxStyle.Exclamation + MsgBoxStyle.OkCancel + MsgBoxStyle.DefaultButton2)
@@ -426,8 +426,8 @@ Public Class Form_Main
 
                             ' Content is the trimmed KML between the folder tags, excluding the
                             ' folder's own name.
-                            Overlay.i(OverlayCurrIndex).Content = Trim(sb_Name.ToString)
-                            sb_Name.Remove(0, sb_Name.Length)
+                            Overlay.i(OverlayCurrIndex).Content = Trim(sb_Content.ToString)
+                            sb_Content.Remove(0, sb_Content.Length)
                             If CheckBox_Semicol_CR.Checked Then
                                 Overlay.i(OverlayCurrIndex).Content = Replace(Overlay.i(OverlayCurrIndex).Content, ";", "<br>")
                             End If
@@ -436,7 +436,7 @@ Public Class Form_Main
 
                     Case "<NAME>"
                         Flag_InTheName = True
-                        ReadString_Tag = ""
+                        ReadString_Name = ""
                     Case "</NAME>"
                         Flag_InTheName = False
 
@@ -469,27 +469,27 @@ Public Class Form_Main
                 ' Folder name characters are collected until </name>, but only outside placemarks,
                 ' so placemark names never become hierarchy names.
                 If Flag_InTheName And Not Flag_InPlacemark Then
-                    ReadString_Tag = ReadString_Tag & ReadString_Einzel
-                ElseIf Not Flag_InTheName And Not Flag_InPlacemark And ReadString_Tag <> "" Then
-                    Call GetHierarchie(ReadString_Tag, OverlayCurrIndex)
-                    ReadString_Tag = ""
+                    ReadString_Name = ReadString_Name & ReadString_Einzel
+                ElseIf Not Flag_InTheName And Not Flag_InPlacemark And ReadString_Name <> "" Then
+                    Call GetHierarchie(ReadString_Name, OverlayCurrIndex)
+                    ReadString_Name = ""
 
                 ElseIf Not Flag_InBracket Then
 
-                    If Not Flag_InBracket And ReadString_Name <> "" Then
+                    If Not Flag_InBracket And ReadString_Tag <> "" Then
                         ' And binds tighter than Or, so inside a placemark every tag is kept.
                         ' Outside one, the folder tags and the folder's </name> are dropped
                         ' because they are rewritten by WriteFile.
-                        If UCase(ReadString_Name) <> "<FOLDER>" And UCase(ReadString_Name) <> "</FOLDER>" And UCase(ReadString_Name) <> "</NAME>" Or Flag_InPlacemark Then
-                            sb_Name.Append(ReadString_Name)
+                        If UCase(ReadString_Tag) <> "<FOLDER>" And UCase(ReadString_Tag) <> "</FOLDER>" And UCase(ReadString_Tag) <> "</NAME>" Or Flag_InPlacemark Then
+                            sb_Content.Append(ReadString_Tag)
                             ' The telephone metadata goes directly after </description>. Each
                             ' insert counts one number for the report.
-                            If Flag_ExtractPhoneNo And UCase(ReadString_Name) = "</DESCRIPTION>" And Overlay.PhoneNo <> "" Then
-                                sb_Name.Append("<metadata><telephone>" & Overlay.PhoneNo & "</telephone></metadata>")
+                            If Flag_ExtractPhoneNo And UCase(ReadString_Tag) = "</DESCRIPTION>" And Overlay.PhoneNo <> "" Then
+                                sb_Content.Append("<metadata><telephone>" & Overlay.PhoneNo & "</telephone></metadata>")
                                 Overlay.PhoneNo = ""
                                 Overlay.i(OverlayCurrIndex).TelNo_count = Overlay.i(OverlayCurrIndex).TelNo_count + 1
                             End If
-                            ReadString_Name = ""
+                            ReadString_Tag = ""
                         End If
 
                     Else
@@ -504,7 +504,7 @@ Public Class Form_Main
                             If Not Flag_InANDskipBracket Or Not Flag_RemovePLZOrt Then
                                 If Flag_ExtractPhoneNo And Flag_InDescription Then
                                     If Not Flag_phoneAsNumber Then
-                                        sb_Name.Append(ReadString_Einzel)
+                                        sb_Content.Append(ReadString_Einzel)
                                     Else
                                         ' Digits, spaces and . - ( ) / + continue the number. Any
                                         ' other character ends the capture and is kept as normal
@@ -515,7 +515,7 @@ Public Class Form_Main
                                                 sb_PhoneNr.Append(ReadString_Einzel)
 
                                             Case Else
-                                                sb_Name.Append(ReadString_Einzel)
+                                                sb_Content.Append(ReadString_Einzel)
                                                 Flag_phoneAsNumber = False
                                                 sb_Desc.Remove(0, sb_Desc.Length)
 
@@ -546,9 +546,9 @@ Public Class Form_Main
 
                                         If PhonePos > 0 And sb_Desc.Length = 6 Then
                                             ' Only a full window: its six characters are the last
-                                            ' six appended to sb_Name, so the label is cut out of
+                                            ' six appended to sb_Content, so the label is cut out of
                                             ' the kept text.
-                                            sb_Name.Remove(sb_Name.Length - sb_Desc.Length, 6)
+                                            sb_Content.Remove(sb_Content.Length - sb_Desc.Length, 6)
                                             Flag_phoneAsNumber = True
                                             sb_PhoneNr.Remove(0, sb_PhoneNr.Length)
                                             If PhonePos < 6 Then
@@ -563,7 +563,7 @@ Public Class Form_Main
                                     End If
 
                                 Else
-                                    sb_Name.Append(ReadString_Einzel)
+                                    sb_Content.Append(ReadString_Einzel)
                                 End If
                             End If
                         End If
