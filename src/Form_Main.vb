@@ -124,7 +124,7 @@ Public Class Form_Main
 
     End Sub
 
-    Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_POI_struct.Click
+    Private Sub Button_POI_struct_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button_POI_struct.Click
         JustDoIt(DoIt_POIsStruct)
     End Sub
 
@@ -209,28 +209,28 @@ Public Class Form_Main
     ''' </summary>
     Private Function SeekNavi() As String
         Dim basis As Integer
-        Dim x As Boolean
-        Dim y As DirectoryInfo
+        Dim FolderFound As Boolean
+        Dim DriveFolder As DirectoryInfo
         Dim e As Exception
         Dim Path As String
 
-        x = False
+        FolderFound = False
         basis = Asc("D")
 
         Do
             Try
-                y = New DirectoryInfo(Chr(basis) + ":" + KML_FileFolder)
-                x = y.Exists
+                DriveFolder = New DirectoryInfo(Chr(basis) + ":" + KML_FileFolder)
+                FolderFound = DriveFolder.Exists
             Catch e
-                x = False
+                FolderFound = False
             End Try
 
 
-            If x = True Then Exit Do
+            If FolderFound = True Then Exit Do
             basis = basis + 1
         Loop Until basis > 90
 
-        If x = True Then
+        If FolderFound = True Then
             Path = Chr(basis) + ":" + KML_FileFolder
         Else
             Path = ""
@@ -600,8 +600,8 @@ Public Class Form_Main
         End If
 
         Dim k2g_no As Integer
-        Dim ConstChar As String
-        Dim HL_Counter, HL_Counter_Max As Integer
+        Dim FirstChar As String
+        Dim HL_Counter, HL_EntryCounter As Integer
         Dim Flag_Found_Keep2Gether, Flag_Found_NewHierarchy As Boolean
         Dim NoSplitAfter_no As Integer
         Dim ReadNameLen As Integer
@@ -621,14 +621,14 @@ Public Class Form_Main
 
         Flag_Found_NewHierarchy = False
         For HL_Counter = 1 To NewOrders.count
-            For HL_Counter_Max = 1 To NewOrders.List(HL_Counter).count
+            For HL_EntryCounter = 1 To NewOrders.List(HL_Counter).count
 
-                If UCase(ReadName) = UCase(NewOrders.List(HL_Counter).Overlay(HL_Counter_Max)) Then
+                If UCase(ReadName) = UCase(NewOrders.List(HL_Counter).Overlay(HL_EntryCounter)) Then
                     ' Replaces the root part with the group name. Example: group "Essen", entry
                     ' "Restaurant Pizza" with root "Restaurant" gives "Essen " plus the last 16 -
                     ' 10 - 1 = 5 characters, "Essen Pizza". The root must be at least one
                     ' character shorter than the entry. The first match wins.
-                    ReadName = NewOrders.List(HL_Counter).NewOrder & " " & Microsoft.VisualBasic.Right(NewOrders.List(HL_Counter).Overlay(HL_Counter_Max), Microsoft.VisualBasic.Len(NewOrders.List(HL_Counter).Overlay(HL_Counter_Max)) - Microsoft.VisualBasic.Len(NewOrders.List(HL_Counter).OverlayRoot(HL_Counter_Max)) - 1)
+                    ReadName = NewOrders.List(HL_Counter).NewOrder & " " & Microsoft.VisualBasic.Right(NewOrders.List(HL_Counter).Overlay(HL_EntryCounter), Microsoft.VisualBasic.Len(NewOrders.List(HL_Counter).Overlay(HL_EntryCounter)) - Microsoft.VisualBasic.Len(NewOrders.List(HL_Counter).OverlayRoot(HL_EntryCounter)) - 1)
                     Flag_Found_NewHierarchy = True
                 End If
                 If Flag_Found_NewHierarchy Then Exit For
@@ -656,12 +656,12 @@ Public Class Form_Main
         ' first one when the name starts with it.
         Do While Microsoft.VisualBasic.Len(ReadName) > 0
 
-            ConstChar = Microsoft.VisualBasic.Left(ReadName, 1)
+            FirstChar = Microsoft.VisualBasic.Left(ReadName, 1)
 
-            If ConstChar = " " Or Flag_Found_Keep2Gether Then
+            If FirstChar = " " Or Flag_Found_Keep2Gether Then
                 ReadName = Microsoft.VisualBasic.LTrim(ReadName)
 
-                ConstChar = Microsoft.VisualBasic.Left(ReadName, 1)
+                FirstChar = Microsoft.VisualBasic.Left(ReadName, 1)
                 If Not Flag_Found_Keep2Gether Then
                     Call Keep2Gether_Find(ReadName, k2g_no, Flag_Found_Keep2Gether)
                 End If
@@ -689,7 +689,7 @@ Public Class Form_Main
             End If
 
             If Not Flag_Found_Keep2Gether Then
-                Overlay.i(OverlayIndex).HBaum.LevelName(Overlay.i(OverlayIndex).HBaum.Dept) = Overlay.i(OverlayIndex).HBaum.LevelName(Overlay.i(OverlayIndex).HBaum.Dept) & ConstChar
+                Overlay.i(OverlayIndex).HBaum.LevelName(Overlay.i(OverlayIndex).HBaum.Dept) = Overlay.i(OverlayIndex).HBaum.LevelName(Overlay.i(OverlayIndex).HBaum.Dept) & FirstChar
                 ReadName = Microsoft.VisualBasic.Right(ReadName, Microsoft.VisualBasic.Len(ReadName) - 1)
             End If
 
@@ -1527,7 +1527,7 @@ Public Class Form_Main
         End Try
 
         If HiddenWait Then
-            Dim ExitCode As String
+            Dim ErrorText As String
             Do
                 IsExited = proc.WaitForExit(50)
             Loop Until (IsExited Or Flag_Cancel)
@@ -1536,9 +1536,9 @@ Public Class Form_Main
             Else
                 proc.WaitForExit()
             End If
-            ExitCode = proc.StandardError.ReadToEnd
-            If ExitCode <> "" Then
-                Call MsgBox("Fehler:" & vbCr & ExitCode & vbCr & "Kommando: " & proc.StartInfo.FileName & " " & proc.StartInfo.Arguments, MsgBoxStyle.Critical)
+            ErrorText = proc.StandardError.ReadToEnd
+            If ErrorText <> "" Then
+                Call MsgBox("Fehler:" & vbCr & ErrorText & vbCr & "Kommando: " & proc.StartInfo.FileName & " " & proc.StartInfo.Arguments, MsgBoxStyle.Critical)
                 IsExited = False
             End If
             ExecCommand = IsExited
